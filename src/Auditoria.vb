@@ -1,6 +1,6 @@
 Namespace Global.SentAuditoria
     Public Class Auditoria
-        ' Runs on the caller's cmd, so the audit row shares its connection and transaction.
+        ' On the caller's cmd: its connection and transaction.
         Public Sub InsertarTabla(ByVal producto As String, ByVal codigo As String, ByVal descripcion As String, ByVal insertar As Byte, ByVal modificar As Byte, ByVal eliminar As Byte, ByVal codUsuario As Long, ByVal codEmpresa As Long, ByVal cmd As SqlCommand)
             cmd.CommandText = "INSERT INTO AUDITORIA(PRODUCTO, CODIGO, DESCRIPCION, INSERTAR, MODIFICAR, ELIMINAR, CODUSUARIO, CODEMPRESA, FECGRA) " & _
                               "VALUES(@PRODUCTO, @CODIGO, @DESCRIPCION, @INSERTAR, @MODIFICAR, @ELIMINAR, @CODUSUARIO, @CODEMPRESA, GETDATE())"
