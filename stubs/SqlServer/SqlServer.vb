@@ -71,7 +71,7 @@ Public Module SqlServer
                 Enviar(n, o.ToArray())
             Loop
         Catch
-            c.Dispose()
+            c.Dispose() : t.Close()
         End Try
     End Sub
 
