@@ -84,7 +84,8 @@ Public Module SqlServer
             Dim b = r.ReadBytes(hd(2) * 256 + hd(3) - 8)
             p.Write(b, 0, b.Length)
         Loop Until (hd(1) And 1) = 1
-        Return New BinaryReader(New MemoryStream(p.ToArray()))
+        p.Position = 0
+        Return New BinaryReader(p)
     End Function
 
     ' sp_executesql: statement, declarations, named values.
