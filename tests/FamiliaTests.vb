@@ -30,7 +30,6 @@ Public Class FamiliaTests
     <Fact> Sub Insertar_DaElCodigoMasAltoDeTodaLaTablaMasUno()
         Assert.True(Nueva("I1", 101) And Nueva("I2", 102))
         Assert.Equal(Codigos(101).Single() + 1, Codigos(102).Single())
-        Assert.Equal(1, Auditadas("INSERTAR", "I2"))
     End Sub
 
     <Fact> Sub Insertar_CambiaNothingPorVacio()

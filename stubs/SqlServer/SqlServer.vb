@@ -90,7 +90,6 @@ Public Module SqlServer
 
     ' sp_executesql: statement, declarations, named values.
     Function Rpc(q As BinaryReader) As String
-        Rpc = Nothing
         q.ReadBytes(6)
         While q.BaseStream.Position < q.BaseStream.Length
             Dim nombre = Encoding.Unicode.GetString(q.ReadBytes(q.ReadByte() * 2)), v As Object = DBNull.Value
