@@ -29,6 +29,7 @@ Public Class Familia
         myTrans = sqlc.BeginTransaction(IsolationLevel.ReadCommitted, "InsertarFamilia") : cmd.Connection = sqlc : cmd.Transaction = myTrans
 
         Try
+            cmd.CommandText = "SELECT MAX(CODFAMILIA) FROM FAMILIA WITH (UPDLOCK, HOLDLOCK)" : cmd.ExecuteNonQuery()
             sql = ""
             ' The new key is one above the highest CODFAMILIA in the whole table, not per company:
             ' if the highest is 41, the row gets 42, and an empty table gives 1.
@@ -135,7 +136,7 @@ Public Class Familia
 
     Public Function DsRecorrerCodigo(ByVal codigo As Long) As DataTable
         ' The table is a field returned by reference, so each call empties and refills the same
-        ' instance the caller may still hold. A failed query returns it with no rows.
+        ' instance the caller may still hold.
         dtCodigo.Rows.Clear()
         ser.Abrir(sqlc)
         sql = ""
@@ -147,7 +148,7 @@ Public Class Familia
             da = New SqlDataAdapter(cmd)
             da.Fill(dtCodigo)
         Catch ex As Exception
-
+            Throw
         Finally
             ser.Cerrar(sqlc)
         End Try
@@ -167,7 +168,7 @@ Public Class Familia
             da = New SqlDataAdapter(cmd)
             da.Fill(dtDescripcion)
         Catch ex As Exception
-
+            Throw
         Finally
             ser.Cerrar(sqlc)
         End Try

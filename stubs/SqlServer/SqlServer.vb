@@ -128,7 +128,7 @@ Public Module SqlServer
 
     Sub Consultar(sql As String)
         sql = Regex.Replace(Regex.Replace(sql, "(?i)ISNULL\(", "IFNULL("), "(?i)GETDATE\(\)", "datetime('now', 'localtime')")
-        sql = Regex.Replace(sql, "(?i)DECLARE\s+@\w+\s+AS\s+\w+(\([\d,\s]*\))?", "")
+        sql = Regex.Replace(sql, "(?i)DECLARE\s+@\w+\s+AS\s+\w+(\([\d,\s]*\))?|WITH \(.*?\)", "")
         Dim m = Regex.Match(sql, "(?i)SET\s+(@\w+)\s*=\s*(\(.*?\))\s*(?=INSERT|UPDATE|DELETE|SELECT|$)")
         If m.Success Then
             ps(m.Groups(1).Value) = Comando("SELECT " & m.Groups(2).Value).ExecuteScalar()
