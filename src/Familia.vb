@@ -51,7 +51,7 @@ Public Class Familia
             ' Passing cmd puts the audit row in the same transaction, so the family change and its
             ' audit commit or roll back together. The 1,0,0 triple sets this call apart from the
             ' update (0,1,0) and delete (0,0,1) audit calls.
-            objAuditoria.InsertarTabla("" & producto1 & "", codigo, descripcion, 1, 0, 0, codUsuario, codEmpresa, cmd)
+            objAuditoria.InsertarTabla(producto1, codigo, descripcion, 1, 0, 0, codUsuario, codEmpresa, cmd)
             myTrans.Commit()
             Return True
         Catch ex As Exception
@@ -87,7 +87,7 @@ Public Class Familia
 
             cmd.ExecuteNonQuery()
             cmd.Parameters.Clear()
-            objAuditoria.InsertarTabla("" & producto1 & "", numcodigo, descripcion, 0, 1, 0, codUsuario, codEmpresa, cmd)
+            objAuditoria.InsertarTabla(producto1, numcodigo, descripcion, 0, 1, 0, codUsuario, codEmpresa, cmd)
             myTrans.Commit()
             Return True
         Catch ex As Exception
@@ -117,7 +117,7 @@ Public Class Familia
             cmd.CommandText = sql
 
             cmd.ExecuteNonQuery()
-            objAuditoria.InsertarTabla("" & producto1 & "", numcodigo, descripcion, 0, 0, 1, codUsuario, codEmpresa, cmd)
+            objAuditoria.InsertarTabla(producto1, numcodigo, descripcion, 0, 0, 1, codUsuario, codEmpresa, cmd)
             myTrans.Commit()
             Return True
         Catch ex As Exception
