@@ -39,7 +39,7 @@ Public Module SqlServer
         Next
     End Function
 
-    Function H(s As String) As Byte()
+    Function Hexa(s As String) As Byte()
         Return Runtime.Remoting.Metadata.W3cXsd2001.SoapHexBinary.Parse(s).Value
     End Function
 
@@ -55,9 +55,9 @@ Public Module SqlServer
                 ps.Clear()
                 If typ < &H10 Then q.ReadBytes(q.ReadInt32() - 4)
                 If typ = &H12 Then
-                    w.Write(H("00000B00060100110001FF10000000000002"))
+                    w.Write(Hexa("00000B00060100110001FF10000000000002"))
                 ElseIf typ = &H10 Then
-                    w.Write(H("AD0A0001740000040010000000E3080007050904D0003400FD" & New String("0", 24)))
+                    w.Write(Hexa("AD0A0001740000040010000000E3080007050904D0003400FD" & New String("0", 24)))
                 ElseIf typ = 1 Then
                     Ejecutar(Encoding.Unicode.GetString(q.ReadBytes(q.BaseStream.Length)))
                 ElseIf typ = 3 Then
@@ -65,7 +65,7 @@ Public Module SqlServer
                 Else
                     ' 5 begin, 7 commit, 8 rollback.
                     Dim j = Math.Max(0, q.ReadUInt16() - 6)
-                    w.Write(H("E30B00" & {"08080100000000000000", "09000801000000000000", "0A000801000000000000"}(j) & "00"))
+                    w.Write(Hexa("E30B00" & {"08080100000000000000", "09000801000000000000", "0A000801000000000000"}(j) & "00"))
                     Ejecutar({"BEGIN IMMEDIATE", "COMMIT", "ROLLBACK"}(j))
                 End If
                 Enviar(n, o.ToArray())
@@ -108,7 +108,7 @@ Public Module SqlServer
     Sub Enviar(n As Stream, d As Byte())
         For i = 0 To d.Length - 1 Step 4088
             Dim m = Math.Min(4088, d.Length - i)
-            n.Write(H((If(i + m = d.Length, &H401, &H400) * 65536 + m + 8).ToString("X8") & "00000100"), 0, 8)
+            n.Write(Hexa((If(i + m = d.Length, &H401, &H400) * 65536 + m + 8).ToString("X8") & "00000100"), 0, 8)
             n.Write(d, i, m)
         Next
     End Sub
@@ -122,7 +122,7 @@ Public Module SqlServer
             w.BaseStream.SetLength(0)
             w.Write(CByte(&HAA)) : w.Write(CShort(14 + m.Length)) : w.Write(50000) : w.Write(CShort(&H1001))
             w.Write(CShort(m.Length \ 2)) : w.Write(m)
-            w.Write(H("000000000000FD0200" & New String("0", 20)))
+            w.Write(Hexa("000000000000FD0200" & New String("0", 20)))
         End Try
     End Sub
 
@@ -136,7 +136,7 @@ Public Module SqlServer
         End If
         Using rd = Comando(sql).ExecuteReader()
             If rd.FieldCount = 0 Then
-                w.Write(H("FD10000000")) : w.Write(CLng(rd.RecordsAffected))
+                w.Write(Hexa("FD10000000")) : w.Write(CLng(rd.RecordsAffected))
                 Return
             End If
             Dim texto(rd.FieldCount - 1) As Boolean
@@ -145,7 +145,7 @@ Public Module SqlServer
                 ' Numbers go as float, whatever SQLite stored, so that a column keeps one type.
                 Dim k = Type.GetTypeCode(rd.GetFieldType(i)), nombre = Encoding.Unicode.GetBytes(rd.GetName(i))
                 texto(i) = k < 3 Or k > 15
-                w.Write(H("000000000100" & If(texto(i), "E7401F0904D00034", "6D08")))
+                w.Write(Hexa("000000000100" & If(texto(i), "E7401F0904D00034", "6D08")))
                 w.Write(CByte(nombre.Length \ 2)) : w.Write(nombre)
             Next
             While rd.Read()
@@ -153,7 +153,7 @@ Public Module SqlServer
                 For i = 0 To rd.FieldCount - 1
                     Dim v = rd(i)
                     If IsDBNull(v) Then
-                        w.Write(H(If(texto(i), "FFFF", "00")))
+                        w.Write(Hexa(If(texto(i), "FFFF", "00")))
                     ElseIf texto(i) Then
                         w.Write(CShort(Len(CStr(v)) * 2)) : w.Write(Encoding.Unicode.GetBytes(CStr(v)))
                     Else
@@ -161,7 +161,7 @@ Public Module SqlServer
                     End If
                 Next
             End While
-            w.Write(H("FD1000C100" & New String("0", 16)))
+            w.Write(Hexa("FD1000C100" & New String("0", 16)))
         End Using
     End Sub
 End Module
